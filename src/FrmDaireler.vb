@@ -170,9 +170,8 @@ Public Class FrmDaireler
 
         Dim duz As New FrmDaireDuzenle(daireNo, apartmanID)
         If duz.ShowDialog() = DialogResult.OK Then
-            ' The reload runs without an argument, so it shows every building's flats whatever the
-            ' combo box shows.
-            LoadDaireler()
+            ' The reload goes through the combo box handler, so the chosen building stays filtered.
+            cmbApartman_SelectedIndexChanged(Nothing, Nothing)
         End If
     End Sub
 
@@ -180,7 +179,7 @@ Public Class FrmDaireler
     Private Sub btnEkle_Click(sender As Object, e As EventArgs)
         Using ekleForm As New FrmDaireEkle()
             If ekleForm.ShowDialog() = DialogResult.OK Then
-                LoadDaireler()
+                cmbApartman_SelectedIndexChanged(Nothing, Nothing)
             End If
         End Using
 
@@ -211,7 +210,7 @@ Public Class FrmDaireler
             cmd.ExecuteNonQuery()
         End Using
 
-        LoadDaireler()
+        cmbApartman_SelectedIndexChanged(Nothing, Nothing)
     End Sub
 
     Private Sub FrmDaireler_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed

@@ -268,6 +268,7 @@ Public Class FrmLogin
 
         SaveSettings()
 
+        AktifKullanici = txtUser.Text.Trim()
         Dim frm As New FrmDashboard()
         frm.Show()
         Me.Hide()
@@ -281,7 +282,7 @@ Public Class FrmLogin
     End Sub
 
     Private Sub ApplyLanguage()
-        ApplyLanguageAuto(Me.Controls)
+        ModuleLanguage.ApplyLanguageAuto(Me.Controls)
         UpdateAdminInfoLabel()
     End Sub
 

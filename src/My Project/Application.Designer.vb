@@ -1,0 +1,22 @@
+Namespace My
+
+    ' Visual Basic uygulama çerçevesi: program FrmLogin ile açılır.
+    Partial Friend Class MyApplication
+
+        <Global.System.Diagnostics.DebuggerStepThrough()>
+        Public Sub New()
+            MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+            Me.IsSingleInstance = False
+            Me.EnableVisualStyles = True
+            Me.SaveMySettingsOnExit = False
+            Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+        End Sub
+
+        <Global.System.Diagnostics.DebuggerStepThrough()>
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.ValtaTra.FrmLogin
+        End Sub
+
+    End Class
+
+End Namespace
