@@ -364,7 +364,7 @@ Friend Class Engine
                 For c = 0 To r.FieldCount - 1
                     ' the declared type of a table column; Nothing for a computed one
                     Dim name = r.GetName(c)
-                    result.Columns.Add(New ColumnInfo With {.Name = If(Regex.IsMatch(name, "^\w+$"), name, "")})
+                    result.Columns.Add(New ColumnInfo With {.Name = If(Regex.IsMatch(name, "^[A-Za-z_]\w*$"), name, "")})
                     declared.Add(Nothing)
                 Next
                 Dim first = True
