@@ -20,7 +20,7 @@ sleep 1
 
 passed=0; failed=0
 run() {
-  (cd "$bin" && timeout 1200 mono "$runner" ValtaTra.Tests.dll -parallel none -noshadow "$@") | tee "$work/out.txt"
+  (cd "$bin" && timeout 1200 mono "$runner" ValtaTra.Tests.dll -parallel none -noshadow -noappdomain "$@") | tee "$work/out.txt"
   local total fail err skip
   read -r total fail err skip < <(grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' "$work/out.txt" |
     sed -E 's/Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+)/\1 \3 \2 \4/')

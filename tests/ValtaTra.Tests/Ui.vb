@@ -9,16 +9,22 @@ Public Module Ui
 
     Private ReadOnly started As New ManualResetEventSlim()
     Private marshal As Form
+    Private uiThread As Thread
 
     Private Sub EnsureThread()
-        If marshal IsNot Nothing Then Return
+        ' a new UI thread when Application.Exit (closing the dashboard) ended the last one
+        If uiThread IsNot Nothing AndAlso uiThread.IsAlive Then Return
+        started.Reset()
         Dim t As New Thread(Sub()
                                 marshal = New Form()
                                 Dim h = marshal.Handle
+                                ' Mono posts every await continuation to one control made on the first UI thread
+                                GetType(WindowsFormsSynchronizationContext).GetField("invoke_control", BindingFlags.NonPublic Or BindingFlags.Static)?.SetValue(Nothing, marshal)
                                 started.Set()
                                 Application.Run()
                             End Sub) With {.IsBackground = True}
         t.SetApartmentState(ApartmentState.STA)
+        uiThread = t
         t.Start()
         started.Wait()
     End Sub
@@ -64,6 +70,12 @@ Public Module Ui
                  Watch(queue, texts, known, timers)
                  Try
                      action()
+                     ' answers still waiting are for forms that an async handler opens later
+                     Dim until = DateTime.Now.AddSeconds(30)
+                     While queue.Count > 0 AndAlso DateTime.Now < until
+                         Application.DoEvents()
+                         Thread.Sleep(20)
+                     End While
                  Finally
                      timers.ForEach(Sub(t) t.Dispose())
                  End Try
@@ -76,7 +88,7 @@ Public Module Ui
         Dim t As New System.Windows.Forms.Timer() With {.Interval = 50}
         timers.Add(t)
         AddHandler t.Tick, Sub()
-                               Dim f = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso Not known.Contains(x))
+                               Dim f = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso x.Modal AndAlso Not known.Contains(x))
                                If f Is Nothing Then Return
                                t.Stop()
                                known.Add(f)
@@ -110,6 +122,18 @@ Public Module Ui
     Public Sub Click(b As Button)
         b.PerformClick()
     End Sub
+
+    ''' <summary>Selects the first grid row whose cell in the column holds the value.</summary>
+    Public Sub SelectRow(grid As DataGridView, column As String, value As Object)
+        Dim row = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) Equals(Convert.ToString(r.Cells(column).Value), Convert.ToString(value)))
+        grid.ClearSelection()
+        grid.CurrentCell = row.Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
+        row.Selected = True
+    End Sub
+
+    Public Function Column(grid As DataGridView, name As String) As List(Of String)
+        Return grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) Convert.ToString(r.Cells(name).Value)).ToList()
+    End Function
 
     '--- the program's private members ---------------------------------------
 
