@@ -61,17 +61,17 @@ Public Class DashboardTests
                   End Sub)
             Assert.Equal(Color.FromArgb(45, 45, 48).ToArgb(), OnUi(Function() dash.BackColor.ToArgb()))
 
-            Dim opened As New List(Of Form)
+            Dim opened As New List(Of String)
             For Each key In {"apartman", "daireler", "aidatlar", "tahsilat", "aidat_ekle", "tahsilat_yap", "gider_gir", "ayarlar"}
-                Drive(Sub() MenuButton(dash, key).PerformClick(), Sub(f)
-                                                                      opened.Add(f)
-                                                                      f.Close()
-                                                                  End Sub)
+                Drive(Sub() MenuButton(dash, key).PerformClick(),
+                      Sub(f)
+                          opened.Add(f.GetType().Name)
+                          If TypeOf f Is ValtaTra.FrmTahsilat Then Assert.Same(DefaultInstance(Of ValtaTra.FrmTahsilat)(), f)
+                          If TypeOf f Is ValtaTra.FrmAyarlar Then Assert.Same(dash, DirectCast(f, ValtaTra.FrmAyarlar).AnaForm)
+                          f.Close()
+                      End Sub)
             Next
-            Assert.Equal({"FrmApartman", "FrmDaireler", "FrmAidat", "FrmTahsilat", "FrmAidatEkle", "FrmTahsilatEkle", "FrmGiderGir", "FrmAyarlar"},
-                         opened.Select(Function(f) f.GetType().Name))
-            Assert.Same(OnUi(Function() DefaultInstance(Of ValtaTra.FrmTahsilat)()), opened(3))
-            Assert.Same(dash, DirectCast(opened(7), ValtaTra.FrmAyarlar).AnaForm)
+            Assert.Equal({"FrmApartman", "FrmDaireler", "FrmAidat", "FrmTahsilat", "FrmAidatEkle", "FrmTahsilatEkle", "FrmGiderGir", "FrmAyarlar"}, opened)
         Finally
             File.Delete(settings)
             OnUi(Sub() dash?.Dispose())

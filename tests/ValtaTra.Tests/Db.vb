@@ -30,13 +30,13 @@ Public Module Db
         Return cmd
     End Function
 
-    ''' <summary>Empties every table but the users, and returns the ID of a new building.</summary>
+    ''' <summary>Empties every table, leaves the user admin / 1234, and returns the ID of a new building.</summary>
     Public Function FreshBuilding(name As String) As Integer
         For Each table In {"Aidatlar", "Tahsilatlar", "Giderler", "Daireler", "Apartman", "Site"}
             Exec("DELETE FROM " & table)
         Next
-        Exec("DELETE FROM Kullanicilar WHERE KullaniciAdi <> 'admin'")
-        Exec("UPDATE Kullanicilar SET Sifre = '1234' WHERE KullaniciAdi = 'admin'")
+        Exec("DELETE FROM Kullanicilar")
+        Exec("INSERT INTO Kullanicilar (KullaniciAdi, Sifre, Yetki, Aktif, KayitTarihi) VALUES ('admin', '1234', 'Admin', 1, GETDATE())")
         Exec("INSERT INTO Apartman (ApartmanAdi) VALUES (@p0)", name)
         Return CInt(Scalar("SELECT ApartmanID FROM Apartman WHERE ApartmanAdi = @p0", name))
     End Function

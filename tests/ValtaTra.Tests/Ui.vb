@@ -65,7 +65,8 @@ Public Module Ui
         Dim texts As New List(Of String)
         Dim queue As New Queue(Of Action(Of Form))(answers)
         OnUi(Sub()
-                 Dim known As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
+                 Dim before = Application.OpenForms.Cast(Of Form)().ToList()
+                 Dim known As New HashSet(Of Form)(before)
                  Dim timers As New List(Of System.Windows.Forms.Timer)
                  Watch(queue, texts, known, timers)
                  Try
@@ -78,6 +79,10 @@ Public Module Ui
                      End While
                  Finally
                      timers.ForEach(Sub(t) t.Dispose())
+                     ' the program leaves closed dialogs to the finalizer, where Mono's Form fails
+                     For Each f In known.Except(before).Where(Function(x) Not x.Visible AndAlso Not x.IsDisposed).ToList()
+                         f.Dispose()
+                     Next
                  End Try
              End Sub)
         Return texts
