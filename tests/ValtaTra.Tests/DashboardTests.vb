@@ -24,6 +24,14 @@ Public Class DashboardTests
                   dash = New ValtaTra.FrmDashboard()
                   dash.Show()
               End Sub)
+        Try
+            Check_boxes_and_list(dash, id)
+        Finally
+            OnUi(Sub() dash.Dispose())
+        End Try
+    End Sub
+
+    Private Shared Sub Check_boxes_and_list(dash As ValtaTra.FrmDashboard, id As Integer)
         Assert.Equal({2D, 1D, 40D, 100D}, Boxes(dash))
         Dim grid = Field(Of DataGridView)(dash, "dgvBorclular")
         Assert.Equal({"Borçlu Bey"}, OnUi(Function() Column(grid, "Malik")))
@@ -45,7 +53,6 @@ Public Class DashboardTests
         Drive(Sub() MenuButton(dash, "daireler").PerformClick(), CloseIt)
         Assert.Equal({2D, 2D, 100D, 350D}, Boxes(dash))
         Assert.Equal({"Temiz Hanım", "Borçlu Bey"}, OnUi(Function() Column(grid, "Malik")))
-        OnUi(Sub() dash.Dispose())
     End Sub
 
     <Fact>
