@@ -1,18 +1,10 @@
 <Collection("Server")>
 Public Class BuildingTests
 
-    Private Shared Function ShowList() As ValtaTra.FrmApartman
-        Return OnUi(Function()
-                        Dim list As New ValtaTra.FrmApartman()
-                        list.Show()
-                        Return list
-                    End Function)
-    End Function
-
     <Fact>
     Public Sub Buildings_are_added_edited_and_deleted_from_the_list()
         Db.FreshBuilding("Eski Apt")
-        Dim list = ShowList()
+        Dim list = Shown(Of ValtaTra.FrmApartman)()
         Dim grid = Field(Of DataGridView)(list, "dgvApartman")
         Dim texts = Drive(Sub() ClickOn(list, "btnEkle"),
                           Sub(f)
@@ -50,7 +42,7 @@ Public Class BuildingTests
     Public Sub A_building_needs_a_name_and_is_kept_while_flats_use_it()
         Dim id = Db.FreshBuilding("Dolu Apt")
         Db.AddFlat(id, 1, "Malik")
-        Dim list = ShowList()
+        Dim list = Shown(Of ValtaTra.FrmApartman)()
         Dim texts = Drive(Sub() ClickOn(list, "btnEkle"),
                           Sub(f)
                               SetText(f, "txtAd", "  ")

@@ -25,11 +25,7 @@ Public Class FeeTests
     Public Sub Fees_are_added_in_instalments_edited_and_deleted_from_the_dialog_and_the_list()
         Dim a = Db.FreshBuilding("Aidat Apt")
         Db.AddFlat(a, 4, "Aidatçı")
-        Dim list = OnUi(Function()
-                            Dim l As New ValtaTra.FrmAidat()
-                            l.Show()
-                            Return l
-                        End Function)
+        Dim list = Shown(Of ValtaTra.FrmAidat)()
         Dim grid = Field(Of DataGridView)(list, "dgvAidatlar")
         Dim texts = Drive(Sub() ClickOn(list, "btnEkle"), Add($"4;{a}", "500,25", 3, 1, New Date(2026, 1, 5)), Ok)
         Assert.Equal("Aidat başarıyla eklendi.", texts(1))

@@ -1,20 +1,12 @@
 <Collection("Server")>
 Public Class FlatTests
 
-    Private Shared Function ShowList() As ValtaTra.FrmDaireler
-        Return OnUi(Function()
-                        Dim list As New ValtaTra.FrmDaireler()
-                        list.Show()
-                        Return list
-                    End Function)
-    End Function
-
     <Fact>
     Public Sub Flats_are_filtered_by_building_added_edited_and_deleted_keeping_the_filter()
         Dim a = Db.FreshBuilding("A Blok")
         Db.Exec("INSERT INTO Apartman (ApartmanAdi) VALUES ('B Blok')")
         Db.AddFlat(CInt(Db.Scalar("SELECT ApartmanID FROM Apartman WHERE ApartmanAdi = 'B Blok'")), 7, "Başka Malik")
-        Dim list = ShowList()
+        Dim list = Shown(Of ValtaTra.FrmDaireler)()
         Dim grid = Field(Of DataGridView)(list, "dgvDaireler")
         Assert.Equal({"7"}, OnUi(Function() Column(grid, "DaireNo")))
         OnUi(Sub() Field(Of ComboBox)(list, "cmbApartman").SelectedValue = a)
@@ -59,7 +51,7 @@ Public Class FlatTests
     Public Sub A_flat_needs_building_number_owner_and_a_free_number_and_its_debt_must_be_a_number()
         Dim a = Db.FreshBuilding("C Blok")
         Db.AddFlat(a, 5, "Eski Malik")
-        Dim list = ShowList()
+        Dim list = Shown(Of ValtaTra.FrmDaireler)()
         Dim texts = Drive(Sub() ClickOn(list, "btnEkle"),
                           Sub(f)
                               ClickOn(f, "btnKaydet")

@@ -128,6 +128,15 @@ Public Module Ui
         b.PerformClick()
     End Sub
 
+    ''' <summary>Creates a form on the UI thread and shows it, as a list window is shown.</summary>
+    Public Function Shown(Of T As {Form, New})() As T
+        Return OnUi(Function()
+                        Dim f As New T()
+                        f.Show()
+                        Return f
+                    End Function)
+    End Function
+
     ''' <summary>Selects the first grid row whose cell in the column holds the value.</summary>
     Public Sub SelectRow(grid As DataGridView, column As String, value As Object)
         Dim row = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) Equals(Convert.ToString(r.Cells(column).Value), Convert.ToString(value)))
