@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports System.IO
-
 <Collection("Server")>
 Public Class ExpenseAndSettingsTests
 

@@ -1,5 +1,3 @@
-Imports System.IO
-
 <Collection("Server")>
 Public Class LoginTests
 
