@@ -360,30 +360,19 @@ Friend Class Engine
         Dim result As New StatementResult With {.Columns = New List(Of ColumnInfo)}
         Try
             Using cmd = NewCommand(sql, parameters), r = cmd.ExecuteReader()
-                Dim declared As New List(Of String)
                 For c = 0 To r.FieldCount - 1
-                    ' the declared type of a table column; Nothing for a computed one
                     Dim name = r.GetName(c)
                     result.Columns.Add(New ColumnInfo With {.Name = If(Regex.IsMatch(name, "^[A-Za-z_]\w*$"), name, "")})
-                    declared.Add(Nothing)
                 Next
-                Dim first = True
+                ' read on the first row, where a computed column shows the storage class of its value
+                Dim declared As List(Of String) = Nothing
                 While r.Read()
                     Dim values(r.FieldCount - 1) As Object
                     r.GetValues(values)
                     result.Rows.Add(values)
-                    If first Then
-                        For c = 0 To r.FieldCount - 1
-                            declared(c) = DeclaredType(r, c)
-                        Next
-                        first = False
-                    End If
+                    If declared Is Nothing Then declared = DeclaredTypes(r)
                 End While
-                If first Then
-                    For c = 0 To r.FieldCount - 1
-                        declared(c) = DeclaredType(r, c)
-                    Next
-                End If
+                If declared Is Nothing Then declared = DeclaredTypes(r)
                 For c = 0 To result.Columns.Count - 1
                     SetKind(result.Columns(c), declared(c), result.Rows.Select(Function(v) v(c)).FirstOrDefault(Function(v) v IsNot DBNull.Value))
                     For Each row In result.Rows
@@ -397,12 +386,15 @@ Friend Class Engine
         Return result
     End Function
 
-    Private Shared Function DeclaredType(r As SqliteDataReader, c As Integer) As String
-        Try
-            Return r.GetDataTypeName(c).ToUpperInvariant()
-        Catch ex As Exception
-            Return ""
-        End Try
+    ' The declared type of each table column; a computed one gives its value's storage class
+    Private Shared Function DeclaredTypes(r As SqliteDataReader) As List(Of String)
+        Return Enumerable.Range(0, r.FieldCount).Select(Function(c)
+                                                            Try
+                                                                Return r.GetDataTypeName(c).ToUpperInvariant()
+                                                            Catch ex As Exception
+                                                                Return ""
+                                                            End Try
+                                                        End Function).ToList()
     End Function
 
     ' Declared column types map to SQL Server's; computed values take the type of their value
