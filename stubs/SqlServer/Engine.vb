@@ -134,11 +134,10 @@ Friend Class Engine
         Public Tokens As List(Of Token)        ' a plain statement
         Public Condition As List(Of Token)     ' IF
         Public Body As List(Of Statement)      ' IF branch or BEGIN ... END
-        Public ElseBody As List(Of Statement)
     End Class
 
     Private Shared ReadOnly StatementWords As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "IF", "BEGIN", "END", "ELSE", "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "USE"}
+        "IF", "BEGIN", "END", "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER"}
 
     Private Function ParseBlock(tokens As List(Of Token), ByRef i As Integer, untilEnd As Boolean) As List(Of Statement)
         Dim list As New List(Of Statement)
@@ -162,10 +161,6 @@ Friend Class Engine
             i += 1
             Dim s As New Statement With {.Condition = ReadClause(tokens, i, False)}
             s.Body = New List(Of Statement) From {ParseStatement(tokens, i)}
-            If i < tokens.Count AndAlso tokens(i).IsWord("ELSE") Then
-                i += 1
-                s.ElseBody = New List(Of Statement) From {ParseStatement(tokens, i)}
-            End If
             Return s
         ElseIf t.IsWord("BEGIN") Then
             i += 1
@@ -198,8 +193,7 @@ Friend Class Engine
     Private Sub RunStatement(s As Statement, parameters As Dictionary(Of String, Object), results As List(Of StatementResult))
         If s.Condition IsNot Nothing Then
             Dim result = Query("SELECT CASE WHEN " & Translate(s.Condition) & " THEN 1 ELSE 0 END", parameters)
-            Dim branch = If(CLng(result.Rows(0)(0)) = 1, s.Body, s.ElseBody)
-            If branch IsNot Nothing Then branch.ForEach(Sub(b) RunStatement(b, parameters, results))
+            If CLng(result.Rows(0)(0)) = 1 Then s.Body.ForEach(Sub(b) RunStatement(b, parameters, results))
             Return
         End If
         If s.Body IsNot Nothing Then

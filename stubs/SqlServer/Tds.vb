@@ -196,12 +196,6 @@ Friend Class TokenReader
                     Case 4 : Return CLng(BitConverter.ToInt32(raw, 0))
                     Case Else : Return BitConverter.ToInt64(raw, 0)
                 End Select
-            Case &H6D ' FLTN
-                B()
-                Dim len = B()
-                If len = 0 Then Return DBNull.Value
-                Dim raw = Take(len)
-                Return If(len = 4, CDbl(BitConverter.ToSingle(raw, 0)), BitConverter.ToDouble(raw, 0))
             Case &H6A, &H6C ' DECIMALN, NUMERICN
                 B() : B()
                 Dim scale = B()
@@ -215,24 +209,17 @@ Friend Class TokenReader
                 B()
                 Dim len = B()
                 If len = 0 Then Return DBNull.Value
-                Dim t As Date
-                If len = 8 Then
-                    Dim days = I32()
-                    Dim ticks = CUInt(I32() And &HFFFFFFFFL)
-                    t = New Date(1900, 1, 1).AddDays(days).AddMilliseconds(Math.Round(ticks / 0.3))
-                Else
-                    Dim days = U16()
-                    t = New Date(1900, 1, 1).AddDays(days).AddMinutes(U16())
-                End If
+                Dim days = I32()
+                Dim ticks = CUInt(I32() And &HFFFFFFFFL)
+                Dim t = New Date(1900, 1, 1).AddDays(days).AddMilliseconds(Math.Round(ticks / 0.3))
                 Return t.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
             Case &H28 ' DATEN
                 If B() = 0 Then Return DBNull.Value
                 Dim days = B() Or (B() << 8) Or (B() << 16)
                 Return Date.MinValue.AddDays(days).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
-            Case &HE7, &HA7, &HEF, &HAF ' NVARCHAR, VARCHAR, NCHAR, CHAR
+            Case &HE7 ' NVARCHAR
                 Dim maxLen = U16()
                 Take(5)
-                Dim unicode = (type = &HE7 OrElse type = &HEF)
                 Dim raw As Byte()
                 If maxLen = &HFFFF Then
                     raw = Plp()
@@ -241,7 +228,7 @@ Friend Class TokenReader
                     raw = If(len = &HFFFF, Nothing, Take(len))
                 End If
                 If raw Is Nothing Then Return DBNull.Value
-                Return If(unicode, Encoding.Unicode.GetString(raw), Encoding.Latin1.GetString(raw))
+                Return Encoding.Unicode.GetString(raw)
             Case Else
                 Throw New SqlError(8016, $"The incoming tabular data stream (TDS) remote procedure call (RPC) protocol stream is incorrect. Parameter type 0x{type:X2} is not supported here.")
         End Select
