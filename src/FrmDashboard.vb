@@ -125,9 +125,10 @@ Public Class FrmDashboard
         Application.Exit()
     End Sub
 
-    ' Ekranı modal açar; kapanınca özet ve borçlu listesi güncellenir
+    ' Ekranı modal açar; kapanınca bırakılır, özet ve borçlu listesi güncellenir
     Private Sub EkranAc(frm As Form)
         frm.ShowDialog(Me)
+        frm.Dispose()
         GuncelleOzetKutular()
         GuncelleBorcluListe()
     End Sub
