@@ -96,6 +96,7 @@ Public Class FrmApartman
         If frm.ShowDialog() = DialogResult.OK Then
             LoadApartman()
         End If
+        frm.Dispose()
     End Sub
 
     Private Sub btnDuzenle_Click(sender As Object, e As EventArgs)
@@ -112,6 +113,7 @@ Public Class FrmApartman
         If frm.ShowDialog() = DialogResult.OK Then
             LoadApartman()
         End If
+        frm.Dispose()
     End Sub
 
     Private Sub btnSil_Click(sender As Object, e As EventArgs)

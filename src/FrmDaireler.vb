@@ -173,6 +173,7 @@ Public Class FrmDaireler
             ' The reload goes through the combo box handler, so the chosen building stays filtered.
             cmbApartman_SelectedIndexChanged(Nothing, Nothing)
         End If
+        duz.Dispose()
     End Sub
 
 

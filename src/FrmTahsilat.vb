@@ -108,6 +108,7 @@ Partial Public Class FrmTahsilat
         ' ShowDialog blocks until the add form is closed, so the reload below shows every payment
         ' inserted meanwhile.
         frm.ShowDialog()
+        frm.Dispose()
         LoadTahsilatlar() ' Liste güncelle
     End Sub
 
@@ -123,6 +124,7 @@ Partial Public Class FrmTahsilat
         Dim tahsilatID = Convert.ToInt32(dgvTahsilatlar.SelectedRows(0).Cells("ID").Value)
         Dim frm As New FrmTahsilatDuzenle(tahsilatID)
         frm.ShowDialog()
+        frm.Dispose()
         ' Runs once the edit form closes, whether it updated, deleted or was simply closed.
         LoadTahsilatlar() ' Liste güncelle
     End Sub
