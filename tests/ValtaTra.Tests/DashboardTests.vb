@@ -1,10 +1,6 @@
 <Collection("Server")>
 Public Class DashboardTests
 
-    Private Shared Function MenuButton(dash As ValtaTra.FrmDashboard, key As String) As Button
-        Return Field(Of FlowLayoutPanel)(dash, "pnlMenu").Controls.OfType(Of Button)().Single(Function(b) CStr(b.Tag) = key)
-    End Function
-
     Private Shared Function Boxes(dash As ValtaTra.FrmDashboard) As Decimal()
         Return OnUi(Function() {"lblToplamDaire", "lblBorcluDaire", "lblTahsilat", "lblToplamBorc"}.
                         Select(Function(n) Decimal.Parse(Field(Of Label)(dash, n).Text)).ToArray())
@@ -16,15 +12,11 @@ Public Class DashboardTests
         Db.AddFlat(id, 1, "Borçlu Bey", 100D)
         Db.AddFlat(id, 2, "Temiz Hanım")
         Db.Exec("INSERT INTO Tahsilatlar (DaireNo, ApartmanID, Tarih, Tutar) VALUES (2, @p0, GETDATE(), 40)", id)
-        Dim dash As ValtaTra.FrmDashboard = Nothing
-        Drive(Sub()
-                  dash = New ValtaTra.FrmDashboard()
-                  dash.Show()
-              End Sub)
+        Dim dash = LoggedIn()
         Try
             Check_boxes_and_list(dash, id)
         Finally
-            OnUi(Sub() dash.Dispose())
+            Quit(dash)
         End Try
     End Sub
 
@@ -59,10 +51,7 @@ Public Class DashboardTests
         File.WriteAllLines(settings, {"THEME=Dark"})
         Dim dash As ValtaTra.FrmDashboard = Nothing
         Try
-            Drive(Sub()
-                      dash = New ValtaTra.FrmDashboard()
-                      dash.Show()
-                  End Sub)
+            dash = LoggedIn()
             Assert.Equal(Color.FromArgb(45, 45, 48).ToArgb(), OnUi(Function() dash.BackColor.ToArgb()))
 
             Dim opened As New List(Of String)
@@ -78,7 +67,7 @@ Public Class DashboardTests
             Assert.Equal({"FrmApartman", "FrmDaireler", "FrmAidat", "FrmTahsilat", "FrmAidatEkle", "FrmTahsilatEkle", "FrmGiderGir", "FrmAyarlar"}, opened)
         Finally
             File.Delete(settings)
-            OnUi(Sub() dash?.Dispose())
+            Quit(dash)
         End Try
     End Sub
 

@@ -4,16 +4,18 @@ Public Class ExpenseAndSettingsTests
     <Fact>
     Public Sub An_expense_is_saved_and_a_bad_amount_shows_the_error()
         Db.FreshBuilding("Gider Apt")
-        Dim texts = Drive(Sub()
-                              Dim frm As New ValtaTra.FrmGiderGir()
-                              frm.Show()
-                              SetText(frm, "txtAciklama", "Temizlik")
-                              SetText(frm, "txtTutar", "yüz")
-                              ClickOn(frm, "btnKaydet")
-                              SetText(frm, "txtTutar", "125")
-                              Field(Of DateTimePicker)(frm, "dtpTarih").Value = New Date(2026, 2, 1, 10, 30, 0)
-                              ClickOn(frm, "btnKaydet")
-                          End Sub, Ok, Ok)
+        Dim texts As List(Of String) = Nothing
+        OnScreen(Of ValtaTra.FrmGiderGir)("gider_gir",
+            Sub(frm)
+                texts = Drive(Sub()
+                                  SetText(frm, "txtAciklama", "Temizlik")
+                                  SetText(frm, "txtTutar", "yüz")
+                                  ClickOn(frm, "btnKaydet")
+                                  SetText(frm, "txtTutar", "125")
+                                  Field(Of DateTimePicker)(frm, "dtpTarih").Value = New Date(2026, 2, 1, 10, 30, 0)
+                                  ClickOn(frm, "btnKaydet")
+                              End Sub, Ok, Ok)
+            End Sub)
         Assert.StartsWith("Hata: ", texts(0))
         Assert.Equal("Gider kaydedildi!", texts(1))
         Assert.Equal(125D, CDec(Db.Scalar("SELECT Tutar FROM Giderler WHERE Aciklama = 'Temizlik'")))
@@ -25,17 +27,11 @@ Public Class ExpenseAndSettingsTests
     Public Sub Settings_save_theme_and_server_and_change_the_logged_in_user_refusing_empty_or_taken_names()
         Db.FreshBuilding("Ayar Apt")
         Db.Exec("INSERT INTO Kullanicilar (KullaniciAdi, Sifre, Yetki, Aktif, KayitTarihi) VALUES ('diger', 'x', 'User', 1, GETDATE())")
-        Shared_("ModuleGenel", "AktifKullanici") = "admin"
         Dim settings = CStr(Shared_("ModuleGenel", "SettingsFile"))
-        Dim dash As ValtaTra.FrmDashboard = Nothing
+        Dim dash = LoggedIn()
         Try
-            Drive(Sub()
-                      dash = New ValtaTra.FrmDashboard()
-                      dash.Show()
-                  End Sub)
+            Dim frm = Open(Of ValtaTra.FrmAyarlar)(dash, "ayarlar")
             Dim texts = Drive(Sub()
-                                  Dim frm As New ValtaTra.FrmAyarlar() With {.AnaForm = dash}
-                                  frm.Show()
                                   Field(Of ComboBox)(frm, "cmbTema").SelectedItem = "Blue"
                                   SetText(frm, "txtVeritabani", "localhost\SQLEXPRESS")
                                   ClickOn(frm, "btnKaydet")
@@ -56,7 +52,7 @@ Public Class ExpenseAndSettingsTests
             Assert.Equal(Color.AliceBlue.ToArgb(), OnUi(Function() dash.BackColor.ToArgb()))
         Finally
             File.Delete(settings)
-            OnUi(Sub() dash?.Dispose())
+            Quit(dash)
         End Try
     End Sub
 

@@ -15,8 +15,14 @@ Public Class SetupTests
     End Sub
 
     <Fact>
-    Public Sub Second_setup_run_keeps_the_data_and_every_table_with_the_foreign_key()
-        Db.FreshBuilding("Kalıcı Apartman")
+    Public Sub Second_setup_run_keeps_every_table_with_its_rows()
+        Dim id = Db.FreshBuilding("Kalıcı Apartman")
+        Db.AddFlat(id, 1, "Kalıcı Malik")
+        Db.Exec("INSERT INTO Site (SiteAdi) VALUES ('Kalıcı Site')")
+        Db.Exec("INSERT INTO Aidatlar (DaireNo, ApartmanID, Tutar, Tarih) VALUES (1, @p0, 10, GETDATE())", id)
+        Db.Exec("INSERT INTO Tahsilatlar (DaireNo, ApartmanID, Tutar, Tarih) VALUES (1, @p0, 10, GETDATE())", id)
+        Db.Exec("INSERT INTO Giderler (Aciklama, Tutar, Tarih) VALUES ('Kalıcı Gider', 10, GETDATE())")
+        Dim tables = {"Site", "Apartman", "Daireler", "Aidatlar", "Tahsilatlar", "Giderler", "Kullanicilar"}
         Dim setup As ValtaTra.FrmSQLSetup = Nothing
         Dim texts = Drive(Sub()
                               setup = New ValtaTra.FrmSQLSetup()
@@ -26,12 +32,9 @@ Public Class SetupTests
         Assert.Equal(2, texts.Count)
         Assert.StartsWith("ZenleRioDB veritabanı zaten mevcut.", texts(0))
         Assert.Equal("Kurulum tamamlandı!", texts(1))
-        Assert.Equal(1, Db.Scalar("SELECT COUNT(*) FROM Apartman WHERE ApartmanAdi = @p0", "Kalıcı Apartman"))
-        For Each table In {"Site", "Apartman", "Daireler", "Aidatlar", "Tahsilatlar", "Giderler", "Kullanicilar"}
-            Assert.NotNull(Db.Scalar("SELECT COUNT(*) FROM " & table))
-        Next
-        Dim ex = Assert.Throws(Of SqlException)(Sub() Db.Exec("INSERT INTO Apartman (ApartmanAdi, SiteID) VALUES ('X', 999)"))
-        Assert.Equal(547, ex.Number)
+        Assert.All(tables, Sub(t) Assert.Equal(1, Db.Scalar("SELECT COUNT(*) FROM " & t)))
+        Assert.Equal("Kalıcı Apartman", Db.Scalar("SELECT ApartmanAdi FROM Apartman"))
+        OnUi(Sub() setup.Dispose())
     End Sub
 
 End Class

@@ -79,10 +79,6 @@ Public Module Ui
                      End While
                  Finally
                      timers.ForEach(Sub(t) t.Dispose())
-                     ' the program leaves closed dialogs to the finalizer, where Mono's Form fails
-                     For Each f In known.Except(before).Where(Function(x) Not x.Visible AndAlso Not x.IsDisposed).ToList()
-                         f.Dispose()
-                     Next
                  End Try
              End Sub)
         Return texts
@@ -128,14 +124,54 @@ Public Module Ui
         b.PerformClick()
     End Sub
 
-    ''' <summary>Creates a form on the UI thread and shows it, as a list window is shown.</summary>
-    Public Function Shown(Of T As {Form, New})() As T
-        Return OnUi(Function()
-                        Dim f As New T()
-                        f.Show()
-                        Return f
-                    End Function)
+    ''' <summary>Logs in as admin / 1234 through a new login window; returns the dashboard it opens.</summary>
+    Public Function LoggedIn() As ValtaTra.FrmDashboard
+        Drive(Sub()
+                  Dim login As New ValtaTra.FrmLogin()
+                  login.Show()
+                  SetText(login, "txtUser", "admin")
+                  SetText(login, "txtPass", "1234")
+                  ClickOn(login, "btnLogin")
+              End Sub)
+        Return OnUi(Function() Application.OpenForms.OfType(Of ValtaTra.FrmDashboard)().Last())
     End Function
+
+    Public Function MenuButton(dash As ValtaTra.FrmDashboard, key As String) As Button
+        Return Field(Of FlowLayoutPanel)(dash, "pnlMenu").Controls.OfType(Of Button)().Single(Function(b) CStr(b.Tag) = key)
+    End Function
+
+    ''' <summary>
+    ''' Clicks the dashboard's menu button and returns the screen that it shows modally; what the
+    ''' test does next runs inside that screen's modal loop.
+    ''' </summary>
+    Public Function Open(Of T As Form)(dash As ValtaTra.FrmDashboard, key As String) As T
+        EnsureThread()
+        marshal.BeginInvoke(New Action(Sub() MenuButton(dash, key).PerformClick()))
+        Dim screen As T = Nothing
+        Assert.True(WaitFor(Function()
+                                screen = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible AndAlso f.Modal)
+                                Return screen IsNot Nothing
+                            End Function), key & " opened no " & GetType(T).Name)
+        Return screen
+    End Function
+
+    ''' <summary>Logs in, opens the screen from the dashboard's button, runs the body on it and quits.</summary>
+    Public Sub OnScreen(Of T As Form)(key As String, body As Action(Of T))
+        Dim dash = LoggedIn()
+        Try
+            body(Open(Of T)(dash, key))
+        Finally
+            Quit(dash)
+        End Try
+    End Sub
+
+    ''' <summary>Closes the open screens, then the dashboard, which ends the program's message loop.</summary>
+    Public Sub Quit(dash As ValtaTra.FrmDashboard)
+        If dash Is Nothing Then Return
+        OnUi(Sub() Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList().ForEach(Sub(f) f.Close()))
+        OnUi(Sub() dash.Close())
+        uiThread.Join(10000)
+    End Sub
 
     ''' <summary>Selects the first grid row whose cell in the column holds the value.</summary>
     Public Sub SelectRow(grid As DataGridView, column As String, value As Object)
