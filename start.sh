@@ -4,8 +4,9 @@
 set -e
 root=$(cd "$(dirname "$0")" && pwd)
 data="$root/stubs/SqlServer/data"
-dotnet build "$root/src/ValtaTra.vbproj" -nologo -v q >/dev/null
-dotnet build "$root/stubs/SqlServer/SqlServer.vbproj" -nologo -v q >/dev/null
+for project in src/ValtaTra.vbproj stubs/SqlServer/SqlServer.vbproj; do
+  out=$(dotnet build "$root/$project" -nologo -v q 2>&1) || { echo "$out" >&2; exit 1; }
+done
 export NTLM_USER_FILE="$root/stubs/SqlServer/ntlm_users" MONO_IOMAP=all
 if [ -z "${DISPLAY:-}" ]; then
   Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 &
@@ -13,7 +14,8 @@ if [ -z "${DISPLAY:-}" ]; then
   sleep 1
 fi
 program="$root/src/bin/Debug/net48/ValtaTra.exe"
-if ls "$data"/ZenleRioDB.* >/dev/null 2>&1 || (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
+database() { ls "$data"/ZenleRioDB.* >/dev/null 2>&1; }
+if database || (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
   bash "$root/stubs/SqlServer/start.sh" "$data"
   exec mono "$program"
 fi
@@ -25,5 +27,12 @@ until xwininfo -root -tree 2>/dev/null | grep -qE '"(SQL Server Bulunam|Login)';
   kill -0 "$pid" 2>/dev/null || exit 0
   sleep 0.3
 done
+rm -f "$data/standin.pid"
 bash "$root/stubs/SqlServer/start.sh" "$data"
-wait "$pid"
+wait "$pid" || true
+# No database made (the setup refused or left): the stand-in started here stops, so the next start
+# offers the setup again.
+if ! database && [ -f "$data/standin.pid" ]; then
+  kill "$(cat "$data/standin.pid")"
+  rm "$data/standin.pid"
+fi
