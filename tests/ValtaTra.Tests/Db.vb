@@ -62,6 +62,7 @@ Public Class DatabaseFixture
                               ClickOn(setup, "btnCreateDB")
                           End Sub, Ok)
         Assert.Equal({"Kurulum tamamlandı!"}, texts)
+        OnUi(Sub() setup.Dispose())
         Shared_("ModuleGenel", "conStr") = Db.ConnectionString
     End Sub
 End Class
