@@ -5,7 +5,6 @@
 set -u
 root=$(cd "$(dirname "$0")/.." && pwd)
 dotnet build "$root/tests/ValtaTra.Tests/ValtaTra.Tests.vbproj" -nologo -v q || exit 1
-dotnet build "$root/stubs/SqlServer/SqlServer.vbproj" -nologo -v q || exit 1
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 bin="$root/tests/ValtaTra.Tests/bin/Debug/net48"
 
