@@ -121,13 +121,6 @@ Partial Public Class FrmAyarlar
         End If
         settingsDict("DBSERVER") = dbServerValue
 
-        ' Dosyaya yaz
-        Dim newLines As New List(Of String)
-        For Each kvp In settingsDict
-            newLines.Add($"{kvp.Key}={kvp.Value}")
-        Next
-        File.WriteAllLines(ModuleGenel.SettingsFile, newLines)
-
         ' 🔹 Kullanıcı güncelle - DB'de mevcut kulanıcıyı bul, adı varsa değiştir
         ' Kullanıcı adı değişirse, yeni ad DB'de kayıtlı mı diye kontrol edilir
 
@@ -162,9 +155,16 @@ Partial Public Class FrmAyarlar
         ", con)
             cmd.Parameters.AddWithValue("@oldU", currentUser)
             cmd.Parameters.AddWithValue("@newU", uName)
-            cmd.Parameters.AddWithValue("@p", uPass)
+            cmd.Parameters.AddWithValue("@p", SifreOzeti(uPass))
             cmd.ExecuteNonQuery()
         End Using
+
+        ' Dosyaya yaz
+        Dim newLines As New List(Of String)
+        For Each kvp In settingsDict
+            newLines.Add($"{kvp.Key}={kvp.Value}")
+        Next
+        File.WriteAllLines(ModuleGenel.SettingsFile, newLines)
 
         ' AktifKullanici değişkenini güncelle
         ModuleGenel.AktifKullanici = uName

@@ -225,14 +225,31 @@ Public Class FrmLogin
 
                 Dim cmdUsers As New SqlCommand("IF NOT EXISTS(SELECT 1 FROM Kullanicilar WHERE KullaniciAdi='admin')
                  INSERT INTO Kullanicilar (KullaniciAdi, Sifre, Yetki, Aktif, KayitTarihi)
-                 VALUES ('admin','1234','Admin',1,GETDATE())", con)
+                 VALUES ('admin',@p,'Admin',1,GETDATE())", con)
+                cmdUsers.Parameters.AddWithValue("@p", SifreOzeti("1234"))
                 cmdUsers.ExecuteNonQuery()
 
-                Dim cmdLoginCheck As New SqlCommand("SELECT COUNT(*) FROM Kullanicilar 
-                 WHERE KullaniciAdi=@u AND Sifre=@p AND Aktif=1", con)
+                Dim cmdLoginCheck As New SqlCommand("SELECT Sifre FROM Kullanicilar 
+                 WHERE KullaniciAdi=@u AND Aktif=1", con)
                 cmdLoginCheck.Parameters.AddWithValue("@u", txtUser.Text.Trim())
-                cmdLoginCheck.Parameters.AddWithValue("@p", txtPass.Text.Trim())
-                Dim result As Integer = Convert.ToInt32(cmdLoginCheck.ExecuteScalar())
+                Dim result As Integer = 0
+                Dim duzMetin As Boolean = False
+                Using rdr = cmdLoginCheck.ExecuteReader()
+                    While rdr.Read()
+                        If SifreDogru(txtPass.Text.Trim(), rdr("Sifre").ToString()) Then
+                            result += 1
+                            duzMetin = duzMetin OrElse rdr("Sifre").ToString() = txtPass.Text.Trim()
+                        End If
+                    End While
+                End Using
+                ' Düz metin kalmış eski şifre ilk doğru girişte özetiyle değiştirilir.
+                If duzMetin Then
+                    Dim cmdOzet As New SqlCommand("UPDATE Kullanicilar SET Sifre=@h WHERE KullaniciAdi=@u AND Sifre=@p", con)
+                    cmdOzet.Parameters.AddWithValue("@h", SifreOzeti(txtPass.Text.Trim()))
+                    cmdOzet.Parameters.AddWithValue("@u", txtUser.Text.Trim())
+                    cmdOzet.Parameters.AddWithValue("@p", txtPass.Text.Trim())
+                    cmdOzet.ExecuteNonQuery()
+                End If
                 If result = 0 Then
                     MessageBox.Show("Giriş başarısız! Kullanıcı adı veya şifre hatalı." & vbCrLf &
                             "Lütfen bilgilerinizi kontrol edin veya sistem yöneticisine başvurun.",

@@ -13,6 +13,22 @@ Module ModuleGenel
     Public ReadOnly SettingsFile As String = IO.Path.Combine(Application.StartupPath, "ayarlar.txt")
     Public AktifKullanici As String = ""   ' Giriş yapan kullanıcı adı burada tutulacak
 
+    ' Şifreler tabloda düz metin değil, tuzlu PBKDF2 özeti olarak tutulur: "PBKDF2$tuz$özet".
+    Public Function SifreOzeti(sifre As String) As String
+        Using pbkdf2 As New Security.Cryptography.Rfc2898DeriveBytes(sifre, 16, 100000, Security.Cryptography.HashAlgorithmName.SHA256)
+            Return "PBKDF2$" & Convert.ToBase64String(pbkdf2.Salt) & "$" & Convert.ToBase64String(pbkdf2.GetBytes(32))
+        End Using
+    End Function
+
+    ' Girilen şifre kayıtlı özetle karşılaştırılır; özeti olmayan eski kayıt düz metin olarak karşılaştırılır.
+    Public Function SifreDogru(sifre As String, kayitli As String) As Boolean
+        Dim parca() As String = kayitli.Split("$"c)
+        If parca.Length <> 3 OrElse parca(0) <> "PBKDF2" Then Return sifre = kayitli
+        Using pbkdf2 As New Security.Cryptography.Rfc2898DeriveBytes(sifre, Convert.FromBase64String(parca(1)), 100000, Security.Cryptography.HashAlgorithmName.SHA256)
+            Return Convert.ToBase64String(pbkdf2.GetBytes(32)) = parca(2)
+        End Using
+    End Function
+
     ' Kontrol koleksiyonu (Form.Controls veya Panel.Controls)
     ' parametre olarak gelir
     Public Sub ApplyLanguageAuto(ctrls As Control.ControlCollection)

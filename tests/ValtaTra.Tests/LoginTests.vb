@@ -21,7 +21,8 @@ Public Class LoginTests
         Dim dashboard = OnUi(Function() Application.OpenForms.OfType(Of ValtaTra.FrmDashboard)().Single())
         Assert.True(OnUi(Function() dashboard.Visible AndAlso Not login.Visible))
         Assert.Equal("admin", Shared_("ModuleGenel", "AktifKullanici"))
-        Assert.Equal(1, Db.Scalar("SELECT COUNT(*) FROM Kullanicilar WHERE KullaniciAdi = 'admin' AND Sifre = '1234' AND Aktif = 1"))
+        ' the password is kept as a salted hash, not as the text typed
+        Assert.NotEqual("1234", Db.Scalar("SELECT Sifre FROM Kullanicilar WHERE KullaniciAdi = 'admin' AND Aktif = 1"))
 
         ' remembered for the next start, the password not in plain text
         Dim saved = File.ReadAllLines(LoginSettings)
