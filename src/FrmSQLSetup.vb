@@ -103,8 +103,8 @@ Public Class FrmSQLSetup
         Return False
     End Function
 
-    ' DB ve tablo oluştur
-    Private Sub CreateDatabaseAndTables()
+    ' DB ve tablo oluştur; kullanıcı üzerine yazmayı reddederse False döner
+    Private Function CreateDatabaseAndTables() As Boolean
         Dim dbName As String = "ZenleRioDB"
         SetProgress(5, "Veritabanı kontrol ediliyor...")
 
@@ -129,7 +129,7 @@ Public Class FrmSQLSetup
             Dim result = MessageBox.Show($"{dbName} veritabanı zaten mevcut. Üzerine yazmak mevcut verileri silebilir. Devam etmek istiyor musunuz?", "Veritabanı Zaten Var", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If result = DialogResult.No Then
                 SetProgress(0, "Kurulum iptal edildi.")
-                Return
+                Return False
             End If
         Else
             ' Veritabanı yoksa, yeni oluştur
@@ -259,7 +259,8 @@ Public Class FrmSQLSetup
         End Using
 
         SetProgress(100, "Kurulum tamamlandı. Mevcut veriler korunmuştur veya eksik tablolar oluşturuldu.")
-    End Sub
+        Return True
+    End Function
 
     ' Veritabanının var olup olmadığını kontrol et
     Private Function CheckDatabaseExists(dbName As String) As Boolean
@@ -361,12 +362,22 @@ Public Class FrmSQLSetup
         ' the earlier download.
         Dim setupPath As String = Path.Combine(Path.GetTempPath(), "SQLServerSetup.exe")
 
-        Using client As New WebClient()
-            ' WebClient raises this event as the download moves forward; SetProgress updates the
-            ' bar whichever thread raises it.
-            AddHandler client.DownloadProgressChanged, AddressOf DownloadProgressChanged
-            Await client.DownloadFileTaskAsync(New Uri(downloadUrl), setupPath)
-        End Using
+        Try
+            Using client As New WebClient()
+                ' WebClient raises this event as the download moves forward; SetProgress updates the
+                ' bar whichever thread raises it.
+                AddHandler client.DownloadProgressChanged, AddressOf DownloadProgressChanged
+                Await client.DownloadFileTaskAsync(New Uri(downloadUrl), setupPath)
+            End Using
+        Catch ex As WebException
+            ' İndirilemedi (bağlantı yok vb.): hata gösterilir, butonlar yeniden açılır.
+            SetProgress(0, "SQL Server setup indirilemedi!")
+            MessageBox.Show("İndirme başarısız:" & vbCrLf & ex.Message, "Hata", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            btnInstallSQL.Enabled = True
+            btnCreateDB.Enabled = True
+            btnCheckSQL.Enabled = True
+            Return
+        End Try
 
         SetProgress(100, "İndirme tamamlandı, kurulum başlatılıyor...")
 
@@ -383,15 +394,23 @@ Public Class FrmSQLSetup
         }
 
         ' Process.Start does not wait for the installer to finish; the loop below checks for
-        ' completion by watching for the new service to reach Running.
-        Process.Start(psi)
+        ' completion by watching for the new service to reach Running, and stops when the
+        ' installer has ended without it.
+        Dim kurulum As Process = Process.Start(psi)
 
         SetProgress(0, "SQL Server kuruluyor... Lütfen bekleyin.")
 
         ' Kurulumun tamamlanmasını beklemek için servisin başlamasını kontrol et
         While Not IsSqlServiceRunning()
-            ' The service is polled every two seconds, and the loop keeps going for as long as the
-            ' check returns False.
+            ' Kurulum bitti ama servis çalışmıyor: başarısız, iptal edildi veya başka adla kuruldu.
+            If kurulum IsNot Nothing AndAlso kurulum.HasExited AndAlso Not IsSqlServiceRunning() Then
+                SetProgress(0, "SQL Server kurulamadı!")
+                btnInstallSQL.Enabled = True
+                btnCreateDB.Enabled = True
+                btnCheckSQL.Enabled = True
+                Return
+            End If
+            ' The service is polled every two seconds while the installer runs.
             Await Task.Delay(2000)
             SetProgress(50, "SQL Server başlatılıyor...")
         End While
@@ -425,7 +444,20 @@ Public Class FrmSQLSetup
 
         ' The database work runs off the UI thread so the form stays responsive, and its progress
         ' updates are sent back through SetProgress.
-        Await Task.Run(Sub() CreateDatabaseAndTables())
+        Dim tamamlandi As Boolean = False
+        Try
+            tamamlandi = Await Task.Run(Function() CreateDatabaseAndTables())
+        Catch ex As Exception
+            SetProgress(0, "Kurulum başarısız!")
+            MessageBox.Show("Veritabanı oluşturulamadı:" & vbCrLf & ex.Message, "Hata", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+        ' İptal edildi veya hata oluştu: form açık kalır, butonlar yeniden açılır.
+        If Not tamamlandi Then
+            btnCreateDB.Enabled = True
+            btnCheckSQL.Enabled = True
+            btnInstallSQL.Enabled = True
+            Return
+        End If
 
         MessageBox.Show("Kurulum tamamlandı!")
         ' DialogResult is set to OK before the form closes, so a caller using ShowDialog gets OK

@@ -24,14 +24,20 @@ Public Class SetupTests
         Db.Exec("INSERT INTO Giderler (Aciklama, Tutar, Tarih) VALUES ('Kalıcı Gider', 10, GETDATE())")
         Dim tables = {"Site", "Apartman", "Daireler", "Aidatlar", "Tahsilatlar", "Giderler", "Kullanicilar"}
         Dim setup As ValtaTra.FrmSQLSetup = Nothing
+        ' "No" to the overwrite question cancels: the form stays open, ready for another try
         Dim texts = Drive(Sub()
                               setup = New ValtaTra.FrmSQLSetup()
                               setup.Show()
                               ClickOn(setup, "btnCreateDB")
-                          End Sub, Yes, Ok)
-        Assert.Equal(2, texts.Count)
+                          End Sub, No)
+        Assert.True(WaitFor(Function() Field(Of Button)(setup, "btnCreateDB").Enabled))
+        Assert.Equal("Kurulum iptal edildi.", OnUi(Function() Field(Of Label)(setup, "lblStatus").Text))
+        Assert.True(OnUi(Function() setup.Visible AndAlso setup.DialogResult = DialogResult.None))
+        texts.AddRange(Drive(Sub() ClickOn(setup, "btnCreateDB"), Yes, Ok))
+        Assert.Equal(3, texts.Count)
         Assert.StartsWith("ZenleRioDB veritabanı zaten mevcut.", texts(0))
-        Assert.Equal("Kurulum tamamlandı!", texts(1))
+        Assert.StartsWith("ZenleRioDB veritabanı zaten mevcut.", texts(1))
+        Assert.Equal("Kurulum tamamlandı!", texts(2))
         Assert.All(tables, Sub(t) Assert.Equal(1, Db.Scalar("SELECT COUNT(*) FROM " & t)))
         Assert.Equal("Kalıcı Apartman", Db.Scalar("SELECT ApartmanAdi FROM Apartman"))
         OnUi(Sub() setup.Dispose())
