@@ -24,14 +24,14 @@ Partial Class FrmAidat
     Private Sub InitializeComponent()
         SuspendLayout()
         ' 
-        ' FrmAidatEkle
+        ' FrmAidat
         ' 
         AutoScaleDimensions = New SizeF(6F, 13F)
         AutoScaleMode = AutoScaleMode.Font
         BackColor = Color.WhiteSmoke
         ClientSize = New Size(800, 450)
         FormBorderStyle = FormBorderStyle.FixedDialog
-        Name = "FrmAidatEkle"
+        Name = "FrmAidat"
         StartPosition = FormStartPosition.CenterParent
         Text = "Aidat ekleme"
         ResumeLayout(False)

@@ -29,7 +29,7 @@ Partial Class FrmApartman
         components = New ComponentModel.Container()
         AutoScaleMode = AutoScaleMode.Font
         ClientSize = New Size(800, 450)
-        Text = "FrmApartmanSite"
+        Text = "FrmApartman"
     End Sub
 
 End Class

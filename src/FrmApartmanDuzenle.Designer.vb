@@ -28,7 +28,7 @@ Partial Class FrmApartmanDuzenle
         components = New ComponentModel.Container()
         AutoScaleMode = AutoScaleMode.Font
         ClientSize = New Size(800, 450)
-        Text = "FrmApartmanSiteDuzenle"
+        Text = "FrmApartmanDuzenle"
     End Sub
 
 End Class

@@ -27,7 +27,7 @@ Partial Class FrmApartmanEkle
         components = New ComponentModel.Container()
         AutoScaleMode = AutoScaleMode.Font
         ClientSize = New Size(800, 450)
-        Text = "FrmApartmanSiteEkle"
+        Text = "FrmApartmanEkle"
     End Sub
 
 End Class

@@ -33,7 +33,7 @@ Partial Class FrmTahsilat
         BackColor = Color.WhiteSmoke
         ClientSize = New Size(800, 450)
         FormBorderStyle = FormBorderStyle.FixedDialog
-        Name = "FrmTahsilatYap"
+        Name = "FrmTahsilat"
         StartPosition = FormStartPosition.CenterParent
         Text = "Tahsilat girişi"
         ResumeLayout(False)
