@@ -158,12 +158,9 @@ Public Class FrmAidatEkle
 
             ' A comma is turned into a dot and the text is parsed with the invariant culture, so
             ' "12,50" and "12.50" both give 12.5.
-            Dim tutarText As String = txtTutar.Text.Replace(",", ".")
-            Dim styles As NumberStyles = NumberStyles.Any
-            Dim culture As CultureInfo = CultureInfo.InvariantCulture
             Dim tutarDecimal As Decimal = 0
 
-            If Not Decimal.TryParse(tutarText, styles, culture, tutarDecimal) Then
+            If Not Decimal.TryParse(txtTutar.Text.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, tutarDecimal) Then
                 MessageBox.Show("Geçerli bir tutar girin!")
                 Return
             End If

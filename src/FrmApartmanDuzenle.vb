@@ -102,10 +102,6 @@ Public Class FrmApartmanDuzenle
     End Sub
 
     Private Sub btnKaydet_Click(sender As Object, e As EventArgs)
-        ' The standalone row's DBNull becomes Nothing here and DBNull.Value again below, so
-        ' choosing that row clears SiteID in the table.
-        Dim siteID As Object = If(cmbSite.SelectedValue Is DBNull.Value, Nothing, cmbSite.SelectedValue)
-
         Using con As New SqlConnection(conStr)
             con.Open()
             ' Name and address are saved trimmed, and the WHERE on ApartmanID limits the change to
@@ -113,11 +109,8 @@ Public Class FrmApartmanDuzenle
             Dim cmd As New SqlCommand("UPDATE Apartman SET ApartmanAdi=@Ad, Adres=@Adres, SiteID=@SiteID WHERE ApartmanID=@ID", con)
             cmd.Parameters.AddWithValue("@Ad", txtAd.Text.Trim())
             cmd.Parameters.AddWithValue("@Adres", txtAdres.Text.Trim())
-            If siteID Is Nothing Then
-                cmd.Parameters.AddWithValue("@SiteID", DBNull.Value)
-            Else
-                cmd.Parameters.AddWithValue("@SiteID", siteID)
-            End If
+            ' The standalone row's SiteID is DBNull, so choosing that row clears SiteID in the table.
+            cmd.Parameters.AddWithValue("@SiteID", If(cmbSite.SelectedValue, DBNull.Value))
             cmd.Parameters.AddWithValue("@ID", apartmanID)
             cmd.ExecuteNonQuery()
         End Using

@@ -76,10 +76,6 @@ Public Class FrmApartmanEkle
             Return
         End If
 
-        ' The standalone row's DBNull becomes Nothing here and DBNull.Value again below, so the
-        ' new row gets a null SiteID; any other choice stores the selected SiteID.
-        Dim siteID As Object = If(cmbSite.SelectedValue Is DBNull.Value, Nothing, cmbSite.SelectedValue)
-
         Using con As New SqlConnection(conStr)
             con.Open()
             ' Name and address are trimmed before the insert, e.g. "  Blok A " is stored as "Blok
@@ -87,11 +83,9 @@ Public Class FrmApartmanEkle
             Dim cmd As New SqlCommand("INSERT INTO Apartman(ApartmanAdi, Adres, SiteID) VALUES(@ad, @adres, @siteID)", con)
             cmd.Parameters.AddWithValue("@ad", txtAd.Text.Trim())
             cmd.Parameters.AddWithValue("@adres", txtAdres.Text.Trim())
-            If siteID Is Nothing Then
-                cmd.Parameters.AddWithValue("@siteID", DBNull.Value)
-            Else
-                cmd.Parameters.AddWithValue("@siteID", siteID)
-            End If
+            ' The standalone row's SiteID is DBNull, so the new row gets a null SiteID; any other
+            ' choice stores the selected SiteID.
+            cmd.Parameters.AddWithValue("@siteID", If(cmbSite.SelectedValue, DBNull.Value))
             cmd.ExecuteNonQuery()
         End Using
 

@@ -83,7 +83,7 @@ Partial Public Class FrmDaireDuzenle
                     txtKat.Text = rdr("Kat").ToString()
                     txtBlok.Text = rdr("Blok").ToString()
                     txtBorc.Text = rdr("Borc").ToString()
-                    dtpSonOdeme.Value = CDate(If(IsDBNull(rdr("SonOdeme")), CObj(DateTime.Today), rdr("SonOdeme")))
+                    dtpSonOdeme.Value = CDate(If(IsDBNull(rdr("SonOdeme")), DateTime.Today, rdr("SonOdeme")))
                 End If
             End Using
         End Using
