@@ -6,7 +6,7 @@ Partial Public Class FrmAyarlar
 
     ' DB bağlantısı ModuleGenel.conStr'den okunuyor.
 
-    ' 🔹 FrmDashboard referansı
+    ' FrmDashboard referansı
     Public Property AnaForm As FrmDashboard
 
     Public Sub New()
@@ -94,7 +94,7 @@ Partial Public Class FrmAyarlar
     ' Kaydet
     ' -----------------------
     Private Sub btnKaydet_Click(sender As Object, e As EventArgs)
-        ' 🔹 Tema dosyası güncelle
+        ' Tema dosyası güncelle
         Dim selectedTheme As String = If(cmbTema.SelectedItem IsNot Nothing, cmbTema.SelectedItem.ToString, "Light")
         ' Mevcut ayarlar dosyasını al
         Dim settingsDict As New Dictionary(Of String, String)
@@ -121,7 +121,7 @@ Partial Public Class FrmAyarlar
         End If
         settingsDict("DBSERVER") = dbServerValue
 
-        ' 🔹 Kullanıcı güncelle - DB'de mevcut kulanıcıyı bul, adı varsa değiştir
+        ' Kullanıcı güncelle - DB'de mevcut kulanıcıyı bul, adı varsa değiştir
         ' Kullanıcı adı değişirse, yeni ad DB'de kayıtlı mı diye kontrol edilir
 
         Dim currentUser As String = ModuleGenel.AktifKullanici
@@ -168,7 +168,7 @@ Partial Public Class FrmAyarlar
 
         ' AktifKullanici değişkenini güncelle
         ModuleGenel.AktifKullanici = uName
-        ' 🔹 Tema uygula
+        ' Tema uygula
         AnaForm?.ApplyTema(selectedTheme)
 
         MessageBox.Show("Ayarlar ve kullanıcı bilgileri kaydedildi.", "Bilgi", MessageBoxButtons.OK, MessageBoxIcon.Information)

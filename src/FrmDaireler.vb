@@ -81,7 +81,7 @@ Public Class FrmDaireler
         MyBase.OnLoad(e)
         LoadApartmanlar()
         ' The call with no argument uses the default -1, which lists flats from every building.
-        LoadDaireler()                       ' 👈 Apartman seçili değilken de genel listeyi göster
+        LoadDaireler()                       ' Apartman seçili değilken de genel listeyi göster
     End Sub
 
     Private Sub LoadApartmanlar()
@@ -96,7 +96,7 @@ Public Class FrmDaireler
                 cmbApartman.ValueMember = "ApartmanID"
                 ' Setting the index to -1 raises SelectedIndexChanged, which loads the unfiltered
                 ' list.
-                cmbApartman.SelectedIndex = -1      ' 👈 Otomatik seçimi kaldır
+                cmbApartman.SelectedIndex = -1      ' Otomatik seçimi kaldır
             End Using
         End Using
     End Sub
